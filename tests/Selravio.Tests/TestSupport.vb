@@ -1,0 +1,59 @@
+Imports System.Reflection
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' What the tests share: a fresh card folder for the card stand-in, and the catching of the
+''' message boxes a window shows while a click runs.
+''' </summary>
+Public Module TestSupport
+
+    Public Function NewFolder() As String
+        Dim f As String = IO.Path.Combine(IO.Path.GetTempPath(), "selravio-test-" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(f)
+        Return f
+    End Function
+
+    ''' <summary>Puts a card into reader n of a new (or the given) card folder.</summary>
+    Public Function InsertCard(ByVal reader As Integer, ByVal lines As String, Optional ByVal folder As String = "") As String
+        If folder = "" Then folder = NewFolder()
+        For i As Integer = 0 To reader
+            IO.Directory.CreateDirectory(IO.Path.Combine(folder, "reader" & i))
+        Next
+        IO.File.WriteAllText(IO.Path.Combine(folder, "reader" & reader, "card.ini"), lines.Replace(";", vbLf))
+        Environment.SetEnvironmentVariable("SELRAVIO_CARDS", folder)
+        Return folder
+    End Function
+
+    ''' <summary>
+    ''' Runs the action and answers "caption|message" of each message box it showed, closing them.
+    ''' </summary>
+    Public Function MessageBoxes(ByVal action As Action) As List(Of String)
+        Dim seen As New List(Of String)
+        Dim timer As New Timer With {.Interval = 50}
+        AddHandler timer.Tick, Sub()
+                                   For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                       If f.GetType().Name = "MessageBoxForm" Then
+                                           Dim text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)
+                                           seen.Add(f.Text & "|" & CStr(text))
+                                           f.Close()
+                                       End If
+                                   Next
+                               End Sub
+        timer.Start()
+        Try
+            action()
+        Finally
+            timer.Stop()
+        End Try
+        Return seen
+    End Function
+
+    ''' <summary>Types a character into a box as the keyboard would: KeyPress, then the text if not handled.</summary>
+    Public Sub TypeChar(ByVal box As TextBox, ByVal c As Char)
+        Dim e As New KeyPressEventArgs(c)
+        GetType(Control).GetMethod("OnKeyPress", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(box, {e})
+        If Not e.Handled Then box.AppendText(c)
+    End Sub
+
+End Module
