@@ -25,8 +25,8 @@ Public Class SetCredentials
     ''' Field initialisers run when the form is constructed, before Load, so UserName holds the
     ''' NTAccount form of the current identity, e.g. "CORP\alice".
     ''' </summary>
-    Private User As Object = System.Security.Principal.WindowsIdentity.GetCurrent().User
-    Private UserName As Object = User.Translate(GetType(System.Security.Principal.NTAccount)).Value
+    Private User As Object = System.Security.Principal.WindowsIdentity.GetCurrent()
+    Private UserName As Object = User.Name
     Private ComputerName As Object = SystemInformation.ComputerName
     ''' <summary>
     ''' Holds the late-bound provider object. It stays Nothing until Load assigns it, so every other
@@ -128,10 +128,10 @@ Public Class SetCredentials
         ' Tries the DLL-based ProgID first and falls back to the other ProgID when creation fails
         ' or returns Nothing.
         CP = Nothing : Err.Clear()
-        CP = CreateObject("aloahacredentialsdll.provider")
+        CP = CreateObject("SelravioCredentialsDLL.Provider")
         If Err.Number <> 0 Or CP Is Nothing Then
             CP = Nothing : Err.Clear()
-            CP = CreateObject("aloahacredentials.provider")
+            CP = CreateObject("SelravioCredentials.Provider")
         Else
             ' Under On Error Resume Next, a failing read of CP.info resumes inside the Then
             ' branch. The inner Err.Number test therefore catches that case, and a non-positive
@@ -139,11 +139,11 @@ Public Class SetCredentials
             If CP.info > 0 Then
                 If Err.Number <> 0 Then
                     CP = Nothing : Err.Clear()
-                    CP = CreateObject("aloahacredentials.provider")
+                    CP = CreateObject("SelravioCredentials.Provider")
                 End If
             Else
                 CP = Nothing : Err.Clear()
-                CP = CreateObject("aloahacredentials.provider")
+                CP = CreateObject("SelravioCredentials.Provider")
             End If
         End If
 
@@ -180,23 +180,23 @@ Public Class SetCredentials
             If Err.Number <> 0 Then Err.Clear()
             If LicenseCount < 1 Then
                 Err.Clear()
-                CP = CreateObject("aloahacredentialsdll.provider")
+                CP = CreateObject("SelravioCredentialsDLL.Provider")
                 If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
                 If Err.Number <> 0 Or LicenseCount < 1 Then
                     CP = Nothing : Err.Clear()
-                    CP = CreateObject("aloahacredentials.provider")
+                    CP = CreateObject("SelravioCredentials.Provider")
                     If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
                 Else
                     If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
                     If CP.info > 0 Then
                         If Err.Number <> 0 Then
                             CP = Nothing : Err.Clear()
-                            CP = CreateObject("aloahacredentials.provider")
+                            CP = CreateObject("SelravioCredentials.Provider")
                             If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
                         End If
                     Else
                         CP = Nothing : Err.Clear()
-                        CP = CreateObject("aloahacredentials.provider")
+                        CP = CreateObject("SelravioCredentials.Provider")
                         If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
                     End If
                 End If
@@ -206,17 +206,17 @@ Public Class SetCredentials
                 CP = Nothing : Err.Clear()
                 ' If this raises an error or yields Nothing, the non-DLL ProgID is created instead
                 ' and asked for its count.
-                CP = CreateCOMObject("aloahacredentialsdll.provider", True, "", "provider")
+                CP = CreateCOMObject("SelravioCredentialsDLL.Provider", True, "", "provider")
                 If Err.Number <> 0 Then
-                    CP = CreateObject("aloahacredentials.provider")
+                    CP = CreateObject("SelravioCredentials.Provider")
                     Err.Clear()
                     If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
                     If Err.Number <> 0 Then
-                        CP = CreateObject("aloahacredentials.provider")
+                        CP = CreateObject("SelravioCredentials.Provider")
                         If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
                     End If
                 ElseIf CP Is Nothing Then
-                    CP = CreateObject("aloahacredentials.provider")
+                    CP = CreateObject("SelravioCredentials.Provider")
                     If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
                 End If
             End If
@@ -617,23 +617,23 @@ Public Class SetCredentials
         If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
         If LicenseCount < 1 Then
             Err.Clear()
-            CP = CreateObject("aloahacredentialsdll.provider")
+            CP = CreateObject("SelravioCredentialsDLL.Provider")
             If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
             If Err.Number <> 0 Or LicenseCount < 1 Then
                 CP = Nothing : Err.Clear()
-                CP = CreateObject("aloahacredentials.provider")
+                CP = CreateObject("SelravioCredentials.Provider")
                 If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
             Else
                 If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
                 If CP.info > 0 Then
                     If Err.Number <> 0 Then
                         CP = Nothing : Err.Clear()
-                        CP = CreateObject("aloahacredentials.provider")
+                        CP = CreateObject("SelravioCredentials.Provider")
                         If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
                     End If
                 Else
                     CP = Nothing : Err.Clear()
-                    CP = CreateObject("aloahacredentials.provider")
+                    CP = CreateObject("SelravioCredentials.Provider")
                     If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
                 End If
             End If
@@ -641,17 +641,17 @@ Public Class SetCredentials
         If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
         If LicenseCount < 1 Then
             CP = Nothing : Err.Clear()
-            CP = CreateCOMObject("aloahacredentialsdll.provider", True, "", "provider")
+            CP = CreateCOMObject("SelravioCredentialsDLL.Provider", True, "", "provider")
             If Err.Number <> 0 Then
-                CP = CreateObject("aloahacredentials.provider")
+                CP = CreateObject("SelravioCredentials.Provider")
                 Err.Clear()
                 If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
                 If Err.Number <> 0 Then
-                    CP = CreateObject("aloahacredentials.provider")
+                    CP = CreateObject("SelravioCredentials.Provider")
                     If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
                 End If
             ElseIf CP Is Nothing Then
-                CP = CreateObject("aloahacredentials.provider")
+                CP = CreateObject("SelravioCredentials.Provider")
                 If LicenseCount < 1 Then LicenseCount = CP.LicensedHighestCount
             End If
         End If

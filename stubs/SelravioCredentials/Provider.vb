@@ -2,7 +2,11 @@
 ' here. CreateObject finds it through its ProgIds SelravioCredentials.Provider and
 ' SelravioCredentialsDLL.Provider. The readers are the folders reader0, reader1, ... in the folder
 ' that the environment variable SELRAVIO_CARDS names; a card is a file card.ini in a reader's
-' folder, with lines Key=Value: Serial, User, Domain, Secret and PIN.
+' folder, with lines Key=Value: Serial, User, Domain, Secret and PIN. A PKI card's certificates
+' are the .cer files beside it (the first one is its default certificate), and the passwords stored
+' for its keys go into store.ini there. The licence part stands in for the licence server and
+' always refuses: no licence is counted and none is imported.
+Imports System.Security.Cryptography.X509Certificates
 
 <ProgId("SelravioCredentials.Provider")>
 Public Class Provider
@@ -15,8 +19,24 @@ Public Class Provider
         End Get
     End Property
 
+    Public EnumAllCertificates As String = "true"
+    Public ListONLYHardwaretoken As Boolean = False
+
     Public Sub disconnect()
     End Sub
+
+    Public Sub disableMonitoring()
+    End Sub
+
+    Public ReadOnly Property LicensedHighestCount() As Long
+        Get
+            Return 0
+        End Get
+    End Property
+
+    Public Function ImportLicense(ByVal license As String) As Boolean
+        Return False
+    End Function
 
     ''' <summary>The reader folders that hold a card, in reader order.</summary>
     Protected Shared Function CardFiles() As List(Of String)
@@ -58,6 +78,84 @@ Public Class Provider
                (domain = "" OrElse String.Equals(Value(card, "Domain"), domain, StringComparison.OrdinalIgnoreCase)) Then Return f
         Next
         Return ""
+    End Function
+
+    ''' <summary>The certificates on the cards present (or on the card in one reader), in reader order.</summary>
+    Protected Shared Function Certificates(Optional ByVal reader As Integer = -1) As List(Of Certificate)
+        Dim found As New List(Of Certificate)
+        For Each f As String In CardFiles()
+            Dim folder As String = IO.Path.GetDirectoryName(f)
+            If reader >= 0 AndAlso IO.Path.GetFileName(folder) <> "reader" & reader Then Continue For
+            For Each c As String In IO.Directory.GetFiles(folder, "*.cer").OrderBy(Function(n) n)
+                found.Add(New Certificate(New X509Certificate2(c), folder))
+            Next
+        Next
+        Return found
+    End Function
+
+    Public ReadOnly Property CertificateCount() As Integer
+        Get
+            Return Certificates().Count
+        End Get
+    End Property
+
+    Public ReadOnly Property cert(ByVal index As Integer) As Object
+        Get
+            Return Certificates()(index)
+        End Get
+    End Property
+
+    Private Shared Function ByHash(ByVal hash As String) As Certificate
+        Return Certificates().FirstOrDefault(Function(c) String.Equals(c.Thumbprint, Replace(hash, " ", ""), StringComparison.OrdinalIgnoreCase))
+    End Function
+
+    Public ReadOnly Property ProviderName(ByVal hash As String) As String
+        Get
+            Dim c As Certificate = ByHash(hash)
+            Return If(c Is Nothing, "", c.PrivateKey.ProviderName)
+        End Get
+    End Property
+
+    Public ReadOnly Property UniqueContainerName(ByVal hash As String) As String
+        Get
+            Dim c As Certificate = ByHash(hash)
+            Return If(c Is Nothing, "", c.UniqueContainerName)
+        End Get
+    End Property
+
+    ''' <summary>"DOMAIN\user" of the default certificate: its subject's CN and first DC.</summary>
+    Public ReadOnly Property UserOfDefaultCertificate(ByVal pin As String, Optional ByVal reader As Integer = -1) As String
+        Get
+            Dim c As Certificate = Certificates(reader).FirstOrDefault()
+            If c Is Nothing Then Return ""
+            Dim domain As String = c.X509.Subject.Split(","c).Select(Function(p) p.Trim()).Where(Function(p) p.StartsWith("DC=")).Select(Function(p) p.Substring(3)).FirstOrDefault()
+            Dim user As String = c.X509.GetNameInfo(X509NameType.SimpleName, False)
+            Return If(domain = "", user, domain & "\" & user)
+        End Get
+    End Property
+
+    ''' <summary>The password stored for a user and key ("container@|@provider@|@thumbprint@|@publickey") on the card that holds the key.</summary>
+    Public Property UserPassword(ByVal user As String, ByVal keyInfo As String) As String
+        Get
+            Dim c As Certificate = ByHash(Split(keyInfo, "@|@")(2))
+            If c Is Nothing OrElse Not IO.File.Exists(c.Store) Then Return ""
+            Return Value(ReadCard(c.Store), user & "|" & keyInfo)
+        End Get
+        Set(ByVal password As String)
+            Dim c As Certificate = ByHash(Split(keyInfo, "@|@")(2))
+            If c Is Nothing Then Throw New InvalidOperationException("No card holds the key " & keyInfo)
+            Dim store = If(IO.File.Exists(c.Store), ReadCard(c.Store), New Dictionary(Of String, String))
+            store(user & "|" & keyInfo) = password
+            WriteCard(c.Store, store)
+        End Set
+    End Property
+
+    Public Function Base2HEX(ByVal base64 As String) As String
+        Return ba2hex(Convert.FromBase64String(base64))
+    End Function
+
+    Public Function ba2hex(ByVal bytes As Byte()) As String
+        Return String.Concat(bytes.Select(Function(b) b.ToString("X2")))
     End Function
 
     Public ReadOnly Property CardSerialNumbers() As String()

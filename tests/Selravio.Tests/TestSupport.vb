@@ -37,6 +37,9 @@ Public Module TestSupport
                                            Dim text = f.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(f)
                                            seen.Add(f.Text & "|" & CStr(text))
                                            f.Close()
+                                       ElseIf f.Modal Then
+                                           seen.Add(f.Text)
+                                           f.Close()
                                        End If
                                    Next
                                End Sub
@@ -47,6 +50,20 @@ Public Module TestSupport
             timer.Stop()
         End Try
         Return seen
+    End Function
+
+    ''' <summary>Makes a self-signed certificate file with openssl, e.g. subject "/DC=CORP/CN=alice".</summary>
+    Public Sub MakeCertificate(ByVal file As String, ByVal subject As String, Optional ByVal days As Integer = 365)
+        Dim p = Process.Start(New ProcessStartInfo("openssl", "req -x509 -newkey rsa:2048 -nodes -keyout /dev/null -subj """ & subject & """ -days " & days & " -outform DER -out """ & file & """") With {.UseShellExecute = False, .RedirectStandardError = True})
+        p.StandardError.ReadToEnd()
+        p.WaitForExit()
+    End Sub
+
+    ''' <summary>Points the data folder (logs, UserPass.ini) at a new folder.</summary>
+    Public Function NewDataFolder() As String
+        Dim f As String = NewFolder()
+        Selravio.Library.Helpers.RegistryRW_STR("HKLM\Software\Selravio\Path") = f
+        Return f
     End Function
 
     ''' <summary>Types a character into a box as the keyboard would: KeyPress, then the text if not handled.</summary>
