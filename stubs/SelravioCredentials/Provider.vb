@@ -2,7 +2,8 @@
 ' here. CreateObject finds it through its ProgIds SelravioCredentials.Provider and
 ' SelravioCredentialsDLL.Provider. The readers are the folders reader0, reader1, ... in the folder
 ' that the environment variable SELRAVIO_CARDS names; a card is a file card.ini in a reader's
-' folder, with lines Key=Value: Serial, User, Domain, Secret and PIN. A PKI card's certificates
+' folder, with lines Key=Value: Serial, User, Domain, Secret and PIN (an i2c card also Type=i2c
+' and its ID). Changing a password changes it in the domain through System.DirectoryServices. A PKI card's certificates
 ' are the .cer files beside it (the first one is its default certificate), and the passwords stored
 ' for its keys go into store.ini there. The licence part stands in for the licence server and
 ' always refuses: no licence is counted and none is imported.
@@ -156,6 +157,65 @@ Public Class Provider
 
     Public Function ba2hex(ByVal bytes As Byte()) As String
         Return String.Concat(bytes.Select(Function(b) b.ToString("X2")))
+    End Function
+
+    ''' <summary>How many readers there are: the folders reader0, reader1, ...</summary>
+    Public ReadOnly Property ReaderCount() As Integer
+        Get
+            Dim folder As String = Environment.GetEnvironmentVariable("SELRAVIO_CARDS")
+            Dim n As Integer = 0
+            Do While folder <> "" AndAlso IO.Directory.Exists(IO.Path.Combine(folder, "reader" & n))
+                n += 1
+            Loop
+            Return n
+        End Get
+    End Property
+
+    ''' <summary>The card in a reader, Nothing for none.</summary>
+    Friend Shared Function CardIn(ByVal reader As Integer) As String
+        Return CardFiles().FirstOrDefault(Function(f) IO.Path.GetFileName(IO.Path.GetDirectoryName(f)) = "reader" & reader)
+    End Function
+
+    ''' <summary>The ID of the i2c card (Type=i2c, ID=...) in a reader; "" for none.</summary>
+    Public ReadOnly Property SmartCardNumber(ByVal reader As Integer) As String
+        Get
+            Dim f As String = CardIn(reader)
+            If f Is Nothing OrElse Value(ReadCard(f), "Type") <> "i2c" Then Return ""
+            Return Value(ReadCard(f), "ID")
+        End Get
+    End Property
+
+    ''' <summary>Writes user and password onto the i2c card present.</summary>
+    Public Function ForceWriteUsernamePass(ByVal user As String, ByVal password As String) As Boolean
+        Dim f As String = CardFiles().FirstOrDefault(Function(c) Value(ReadCard(c), "Type") = "i2c")
+        If f Is Nothing Then Return False
+        Dim card = ReadCard(f)
+        card("User") = user
+        card("Secret") = password
+        WriteCard(f, card)
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Changes the account's password in the domain and on the user's card; "" when it did, else
+    ''' the reason.
+    ''' </summary>
+    Public Function ChangePasswordCard(ByVal oldPassword As String, ByVal newPassword As String, ByVal user As String, ByVal domain As String, ByVal samePass As Boolean) As String
+        If Not samePass AndAlso oldPassword = newPassword Then Return "New and old Password are identical"
+        Try
+            Dim context As String = New DirectoryServices.DirectoryEntry("LDAP://" & domain & "/RootDSE").Properties("defaultNamingContext").Value
+            Dim account As New DirectoryServices.DirectoryEntry("LDAP://" & domain & "/CN=" & user & ",CN=Users," & context, domain & "\" & user, oldPassword)
+            account.Invoke("ChangePassword", oldPassword, newPassword)
+        Catch
+            Return "Password could not be changed"
+        End Try
+        Dim f As String = FindCard(user, domain)
+        If f <> "" Then
+            Dim card = ReadCard(f)
+            card("Secret") = newPassword
+            WriteCard(f, card)
+        End If
+        Return ""
     End Function
 
     Public ReadOnly Property CardSerialNumbers() As String()

@@ -133,6 +133,16 @@ Public Class DirectoryEntry
         Properties.Item(propertyName).AddRange(args)
     End Sub
 
+    ''' <summary>ChangePassword(old, new): the account's password, when the old one is right.</summary>
+    Public Function Invoke(ByVal methodName As String, ByVal ParamArray args() As Object) As Object
+        If Not String.Equals(methodName, "ChangePassword", StringComparison.OrdinalIgnoreCase) Then Throw New NotSupportedException(methodName)
+        If CStr(Properties.Item("userPassword").Value) <> CStr(args(0)) Then Throw New COMException("The specified network password is not correct.")
+        Properties.Item("userPassword").Value = CStr(args(1))
+        Properties.Item("pwdLastSet").Value = Date.UtcNow.Ticks.ToString()
+        CommitChanges()
+        Return Nothing
+    End Function
+
     ''' <summary>Writes a new object or the changed properties, counting the change.</summary>
     Public Sub CommitChanges()
         Dim doc As XDocument = Bind()
