@@ -185,6 +185,14 @@ Public Class Provider
         End Get
     End Property
 
+    ''' <summary>The ID (UCN) of the PKI card (one with certificates) in a reader: its Serial; "" for none.</summary>
+    Public ReadOnly Property UCN(ByVal reader As Integer) As String
+        Get
+            If Certificates(reader).Count = 0 Then Return ""
+            Return Value(ReadCard(CardIn(reader)), "Serial")
+        End Get
+    End Property
+
     ''' <summary>Writes user and password onto the i2c card present.</summary>
     Public Function ForceWriteUsernamePass(ByVal user As String, ByVal password As String) As Boolean
         Dim f As String = CardFiles().FirstOrDefault(Function(c) Value(ReadCard(c), "Type") = "i2c")

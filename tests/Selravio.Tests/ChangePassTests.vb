@@ -4,14 +4,6 @@ Imports Selravio.Library.Helpers
 
 Public Class ChangePassTests
 
-    Private Shared ReadOnly ServiceRunning As Boolean = StartService()
-
-    Private Shared Function StartService() As Boolean
-        Dim t As New Threading.Thread(AddressOf SelravioService.Service.Serve) With {.IsBackground = True}
-        t.Start()
-        Return True
-    End Function
-
     ''' <summary>A directory holding bob in CORP with password Bob#1.</summary>
     Private Function NewDirectory() As String
         Dim file As String = IO.Path.Combine(NewFolder(), "directory.xml")
@@ -23,7 +15,7 @@ Public Class ChangePassTests
     End Function
 
     Private Function OpenForm(ParamArray args() As String) As ChangePass.ChangePass
-        Assert.True(ServiceRunning)
+        Assert.True(ServiceStarted)
         NewDataFolder()
         Dim f As New ChangePass.ChangePass
         GetType(ChangePass.ChangePass).GetField("CommandLineArgs", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(f, New ObjectModel.ReadOnlyCollection(Of String)(args))

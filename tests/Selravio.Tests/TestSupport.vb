@@ -8,6 +8,14 @@ Imports System.Reflection
 ''' </summary>
 Public Module TestSupport
 
+    ''' <summary>The service stand-in, serving its pipe on a thread of the test run.</summary>
+    Public ReadOnly ServiceStarted As Boolean = StartService()
+
+    Private Function StartService() As Boolean
+        Call New Threading.Thread(AddressOf SelravioService.Service.Serve) With {.IsBackground = True}.Start()
+        Return True
+    End Function
+
     Public Function NewFolder() As String
         Dim f As String = IO.Path.Combine(IO.Path.GetTempPath(), "selravio-test-" & Guid.NewGuid().ToString("N"))
         IO.Directory.CreateDirectory(f)
