@@ -16,8 +16,8 @@ Public Module ServiceClient
     ''' <summary>Per reader: "" while no monitor runs on it.</summary>
     Public MonClassThreads() As String = {}
     Public ClientReaderMonitorThreads As Integer = 0
-    ''' <summary>The reader get_UCN reads; "" for none.</summary>
-    Public UCNCardReader As String = ""
+    ''' <summary>The reader get_UCN reads on this thread; "" (Nothing) for none.</summary>
+    <ThreadStatic> Public UCNCardReader As String
 
     Public Sub Main()
         Logge.LogFileName = "ServiceClient.log"
@@ -49,7 +49,7 @@ Public Module ServiceClient
         Return PipeClient.Main("get:" & User & "_Stack_i2c")
     End Function
 
-    ''' <summary>The ID (UCN) of the PKI card in reader UCNCardReader; "" for none.</summary>
+    ''' <summary>The ID (UCN) of the PKI card in this thread's reader UCNCardReader; "" for none.</summary>
     Public Function get_UCN(Optional ByVal FromCard As Boolean = True) As String
         Try
             If UCNCardReader = "" Then Return ""
