@@ -39,18 +39,19 @@ Public Class Provider
         Return False
     End Function
 
-    ''' <summary>The reader folders that hold a card, in reader order.</summary>
-    Protected Shared Function CardFiles() As List(Of String)
+    ''' <summary>The readers: the folders reader0, reader1, ... in $SELRAVIO_CARDS, in order.</summary>
+    Protected Shared Function ReaderFolders() As List(Of String)
         Dim found As New List(Of String)
         Dim folder As String = Environment.GetEnvironmentVariable("SELRAVIO_CARDS")
-        If folder = "" OrElse Not IO.Directory.Exists(folder) Then Return found
-        Dim i As Integer = 0
-        Do While IO.Directory.Exists(IO.Path.Combine(folder, "reader" & i))
-            Dim f As String = IO.Path.Combine(folder, "reader" & i, "card.ini")
-            If IO.File.Exists(f) Then found.Add(f)
-            i += 1
+        Do While folder <> "" AndAlso IO.Directory.Exists(IO.Path.Combine(folder, "reader" & found.Count))
+            found.Add(IO.Path.Combine(folder, "reader" & found.Count))
         Loop
         Return found
+    End Function
+
+    ''' <summary>The card files of the readers that hold a card, in reader order.</summary>
+    Protected Shared Function CardFiles() As List(Of String)
+        Return ReaderFolders().Select(Function(r) IO.Path.Combine(r, "card.ini")).Where(Function(f) IO.File.Exists(f)).ToList()
     End Function
 
     Protected Shared Function ReadCard(ByVal file As String) As Dictionary(Of String, String)
@@ -162,12 +163,7 @@ Public Class Provider
     ''' <summary>How many readers there are: the folders reader0, reader1, ...</summary>
     Public ReadOnly Property ReaderCount() As Integer
         Get
-            Dim folder As String = Environment.GetEnvironmentVariable("SELRAVIO_CARDS")
-            Dim n As Integer = 0
-            Do While folder <> "" AndAlso IO.Directory.Exists(IO.Path.Combine(folder, "reader" & n))
-                n += 1
-            Loop
-            Return n
+            Return ReaderFolders().Count
         End Get
     End Property
 

@@ -40,8 +40,7 @@ Public Module EasyADSIEditor
             Return Content
         End Get
         Set(ByVal Value As String)
-            Dim editor As New ADSIEditor(ADUsername, ADPassword)
-            editor.SoftTokenSTR(Key, "", "DC=SelravioPartition", ADUsername, ADPassword, DoCreate) = Value
+            SoftTokenSTR(Key, ADUsername, ADPassword, DoCreate) = Value
         End Set
     End Property
 
