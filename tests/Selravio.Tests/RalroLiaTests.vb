@@ -74,6 +74,15 @@ Public Class RalroLiaTests
     End Sub
 
     <Fact>
+    Public Sub TheSchemaClassIsAnsweredWhenCreatedAndWhenItExists()
+        NewDirectory()
+        RegistryRW_STR("HKLM\Software\Selravio\AD\ForceCreate") = "1"
+        For i As Integer = 1 To 2
+            Assert.Equal("CN=Selravio-Smartlogin-Container", New ADSIEdit.ADSIEditor().AD_Class(ADSIEdit.ADSIEditor.SelravioSchemaClass.CredentialSoftToken).Name)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub SettingsSaveStoresTheCredentialsEncryptedForEveryEditor()
         NewDirectory()
         Using f = OpenForm("")
@@ -110,7 +119,7 @@ Public Class RalroLiaTests
     Public Sub IniFilesUploadAndDownloadByName()
         NewDirectory()
         Dim source = IO.Path.Combine(NewFolder(), "app.ini")
-        IO.File.WriteAllText(source, "[Main]" & vbLf & "Key=Value" & vbLf)
+        IO.File.WriteAllText(source, "[Main]" & vbLf & "Key=Grüße" & vbLf)
         Dim target = IO.Path.Combine(NewFolder(), "app.ini")
         Using f = OpenForm("1")
             CreateSchema(f)
@@ -123,7 +132,7 @@ Public Class RalroLiaTests
             Assert.Equal({"NOT OK|NOT OK"}, MessageBoxes(Sub() Click(f, f.Button4)))
         End Using
         Dim ini As New Selravio.Library.INIDatei(target)
-        Assert.Equal("Value", ini.WertLesen("Main", "Key", ""))
+        Assert.Equal("Grüße", ini.WertLesen("Main", "Key", ""))
         Assert.Equal("1", ini.WertLesen("Generic", "Sync", ""))
         Assert.NotEqual("0", ini.WertLesen("Generic", "uSNChanged", "0"))
     End Sub

@@ -243,7 +243,7 @@ Public Class ADSIEditor
 
                     LDAPPath = sLeft & "/" & PartitionPath & "," & sRight
 
-                    If Trim(ADPassword) <> "" And Trim(ADPassword) <> "" Then
+                    If Trim(ADUsername) <> "" And Trim(ADPassword) <> "" Then
                         Entry = New DirectoryEntry(LDAPPath, ADUsername, ADPassword, AuthenticationTypes.Secure Or AuthenticationTypes.Delegation)
                     Else
                         Entry = New DirectoryEntry(LDAPPath)
@@ -299,7 +299,7 @@ Public Class ADSIEditor
                 Err.Clear()
                 'Create a Domain Partition object that enables domain and computer objects to be moved into the partition.
 
-                If Trim(ADPassword) <> "" And Trim(ADPassword) <> "" Then
+                If Trim(ADUsername) <> "" And Trim(ADPassword) <> "" Then
                     Entry = New DirectoryEntry(DCADsPath, ADUsername, ADPassword, AuthenticationTypes.Secure Or AuthenticationTypes.FastBind Or AuthenticationTypes.Delegation)
                 Else
                     Entry = New DirectoryEntry(DCADsPath)
@@ -326,7 +326,7 @@ Public Class ADSIEditor
                 Entry.Close()
 
                 If LDAPPath <> "" Then
-                    If Trim(ADPassword) <> "" And Trim(ADPassword) <> "" Then
+                    If Trim(ADUsername) <> "" And Trim(ADPassword) <> "" Then
                         Entry = New DirectoryEntry(LDAPPath, ADUsername, ADPassword, AuthenticationTypes.Secure Or AuthenticationTypes.Delegation)
                     Else
                         Entry = New DirectoryEntry(LDAPPath)
@@ -415,7 +415,7 @@ Public Class ADSIEditor
             Dim retStringValue As String = ""
 
             retByteValue = SoftToken(TokenID, DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate)
-            retStringValue = Encoding.ASCII.GetString(retByteValue)
+            retStringValue = Encoding.UTF8.GetString(retByteValue)
             Return retStringValue
         End Get
         Set(ByVal Value As String)
@@ -457,7 +457,7 @@ Public Class ADSIEditor
 
             LastSaveUSN = 0
 
-            retByteValue = Encoding.ASCII.GetBytes(tFile)
+            retByteValue = Encoding.UTF8.GetBytes(tFile)
             SoftToken(TokenID, DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate, Description) = retByteValue
 
             If LastSaveUSN <> 0 Then
@@ -790,6 +790,9 @@ FuncOut:    Err.Clear()
                         errdesc = Err.Description
                     End If
 
+                    f.Close()
+                    f = Nothing
+
                     Err.Clear()
 
                     f = New DirectoryEntry(ADPath)
@@ -843,6 +846,7 @@ FuncOut:    Err.Clear()
             End If
 
 
+            f.Close()
             Err.Clear()
             SoftToken = retValue
         End Get
@@ -1118,6 +1122,7 @@ FuncOut:    Err.Clear()
                 objADSec.RemoveAccessRule(dRule)
                 objADSec.AddAccessRule(newRule)
                 ADObject.CommitChanges()
+                If Err.Number = 0 Then returnValue = True
 
                 Error_Dsc = Err.Description
 
@@ -1773,7 +1778,7 @@ final:
                                         schemaClass.CommitChanges()
                                         schematree.Properties("schemaUpdateNow").Value = 1
                                         schematree.CommitChanges()
-                                        returnValue = schematree
+                                        returnValue = schemaClass
                                     End If
                                 End If ' endcreate
                             End If 'secondary session error check

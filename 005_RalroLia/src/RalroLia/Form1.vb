@@ -482,6 +482,7 @@ Public Class Form1
                 Err.Clear()
                 mySoftToken = mySoftTokenObj.Name
                 If Err.Number = 0 And mySoftToken <> "" Then
+                    mySoftTokenObj.Close()
                     Exit For
                 End If
                 Application.DoEvents()
@@ -584,6 +585,7 @@ Public Class Form1
                 Err.Clear()
                 myConfig = myPart.Name
                 If Err.Number = 0 And myConfig <> "" Then
+                    myPart.Close()
                     Exit For
                 End If
                 Application.DoEvents()
