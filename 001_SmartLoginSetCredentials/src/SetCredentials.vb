@@ -279,6 +279,7 @@ Public Class SetCredentials
             For i = 0 To CertCount - 1
                 CertObj = Nothing
                 CertObj = CP.cert(i)
+                cert = New X509Certificate2
                 Certificates(i).issuer = CertObj.GetInfo(1)
                 Certificates(i).SimpleInfo = CertObj.GetInfo(0)
                 Certificates(i).FullCertObj = CertObj
@@ -366,8 +367,8 @@ Public Class SetCredentials
                 If Err.Number = 0 Then
                     For Each Cert As certs In Certificates
                         Err.Clear()
-                        ' Entries without SimpleInfo are skipped, and c advances only for lines
-                        ' that are added.
+                        ' Entries without SimpleInfo are skipped, and c advances for every entry,
+                        ' so a line's number is its index in Certificates.
                         If Cert.SimpleInfo <> "" Then
                             If Err.Number = 0 Then
                                 item = c & ") "
@@ -381,9 +382,9 @@ Public Class SetCredentials
                                 ' so exactly one trailing comma is removed.
                                 If Not Microsoft.VisualBasic.Right(item, 1) <> "," Then item = Microsoft.VisualBasic.Left(item, Len(item) - 1)
                                 certlist.Items.Add(item)
-                                c += 1
                             End If
                         End If
+                        c += 1
                     Next Cert
                 End If
             End If
@@ -413,7 +414,7 @@ Public Class SetCredentials
         End If
 
         If certlist.CheckedIndices.Count > 0 Then
-            If pass1.Text = pass2.Text Then
+            If pass1.Text = pass2.Text And Not pass1.Text = "" Then
                 OK.Enabled = True
                 certlist.Enabled = True
             End If
@@ -441,7 +442,7 @@ Public Class SetCredentials
         End If
 
         If certlist.CheckedIndices.Count > 0 Then
-            If pass1.Text = pass2.Text Then
+            If pass1.Text = pass2.Text And Not pass1.Text = "" Then
                 OK.Enabled = True
                 certlist.Enabled = True
             End If
@@ -478,7 +479,7 @@ Public Class SetCredentials
         On Error Resume Next
 
         ' Holds the checked indices. Under Option Strict Off each one is turned into the string v
-        ' and back into an Integer with CInt before indexing Certificates.
+        ' and back into an Integer with CInt; the number that starts that line indexes Certificates.
         Dim si As CheckedListBox.CheckedIndexCollection = certlist.CheckedIndices
         Dim v As String = ""
         Dim idx As Integer = 0
@@ -496,7 +497,7 @@ Public Class SetCredentials
         For Each v In si
             If Not v = "" Then
                 hash = "" : csp = "" : UniqueContainerName = "" : KeyInfo = ""
-                idx = CInt(v) : Cert = Nothing
+                idx = CInt(Split(certlist.Items(CInt(v)), ")")(0)) : Cert = Nothing
                 Cert = Certificates(idx)
                 Err.Clear()
                 If Not Cert.hash = "" Then

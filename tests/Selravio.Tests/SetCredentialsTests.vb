@@ -56,6 +56,12 @@ Public Class SetCredentialsTests
             Assert.True(f.OK.Enabled)
             f.pass2.Text = "px"
             Assert.False(f.certlist.Enabled Or f.OK.Enabled)
+            f.pass2.Text = "" : f.pass1.Text = ""
+            Assert.False(f.certlist.Enabled Or f.OK.Enabled)
+            f.pass1.Text = "pw" : f.pass2.Text = "pw"
+            Assert.True(f.OK.Enabled)
+            f.pass1.Text = "" : f.pass2.Text = ""
+            Assert.False(f.certlist.Enabled Or f.OK.Enabled)
         End Using
     End Sub
 
@@ -90,6 +96,23 @@ Public Class SetCredentialsTests
         Assert.Equal("none", ini.WertLesen(user, "PKLib", "none"))
         Assert.Equal("none", ini.WertLesen("Generic", "uSNChanged", "none"))
         Assert.Equal("kept", ini.WertLesen(user, "Other", "none"))
+    End Sub
+
+    <Fact>
+    Public Sub ACertificateWithoutANameIsNotListedAndTheLinesStillStoreForTheirOwnCertificates()
+        Dim cards = InsertCard(0, "Serial=20002")
+        MakeCertificate(IO.Path.Combine(cards, "reader0", "a-unnamed.cer"), "/")
+        MakeCertificate(IO.Path.Combine(cards, "reader0", "b-logon.cer"), "/DC=CORP/CN=alice")
+        Using f = OpenForm()
+            Assert.Equal(1, f.certlist.Items.Count)
+            f.pass1.Text = "Secret2" : f.pass2.Text = "Secret2"
+            f.certlist.SetItemChecked(0, True)
+            f.OK.PerformClick()
+        End Using
+        Dim card = CreateObject("SelravioCredentials.Provider")
+        Dim cert = card.cert(1)
+        Dim key = cert.UniqueContainerName & "@|@Selravio Cryptographic Provider@|@" & cert.Thumbprint & "@|@" & card.Base2HEX(cert.publickey.EncodedKey.Value)
+        Assert.Equal("Secret2", card.UserPassword(Environment.UserName, key))
     End Sub
 
     <Fact>
