@@ -95,10 +95,10 @@ Public Class ChangePass
                 Cmd = Cmd & CommandLineArgs(intFlag) & " "
             Next
             Cmd = Trim(Cmd)
-            If InStr(Cmd, "-") > 0 Then
-                CmdArr = Split(Cmd, "-")
-            ElseIf InStr(Cmd, "/") > 0 Then
-                CmdArr = Split(Cmd, "/")
+            If InStr(" " & Cmd, " -") > 0 Then
+                CmdArr = Split(" " & Cmd, " -")
+            ElseIf InStr(" " & Cmd, " /") > 0 Then
+                CmdArr = Split(" " & Cmd, " /")
             End If
         End If
 
@@ -119,7 +119,7 @@ Public Class ChangePass
                                 CmdLine = Microsoft.VisualBasic.Right(CmdLine, Len(CmdLine) - 1)
                             End If
                             CmdType = Trim(LCase(Trim(Split(CmdLine, ":")(0))))
-                            CmdValue = Trim(Split(CmdLine, ":")(1))
+                            CmdValue = Trim(Mid(CmdLine, InStr(CmdLine, ":") + 1))
                             If Microsoft.VisualBasic.Right(CmdType, 1) = Chr(34) Then
                                 CmdType = Microsoft.VisualBasic.Left(CmdType, Len(CmdType) - 1)
                             End If
@@ -421,7 +421,9 @@ Public Class ChangePass
                             erfolg_loginchk = ServiceHelper.MustChangePassword(username.Text, domain.Text)
                         End If
                         If erfolg_loginchk = True Then
+                            Err.Clear()
                             strAntwort = Trim(CredentialProvider.ChangePasswordCard(oldpass.Text, password1.Text, username.Text, domain.Text, AllowSamePass.Checked))
+                            If Err.Number <> 0 Then strAntwort = Err.Description
                             If Trim(strAntwort) = "" Then
                                 MsgBox(german.TranslateIt("OK"), MsgBoxStyle.Information + MsgBoxStyle.MsgBoxSetForeground)
                                 closechangepass = True

@@ -85,6 +85,10 @@ Public Class ChangePassTests
         Using f = OpenForm("-user:bob")
             Assert.False(f.oldpass.Enabled Or f.password1.Enabled Or f.password2.Enabled Or f.Button1.Enabled Or f.username.Enabled Or f.domain.Enabled)
         End Using
+        Using f = OpenForm("-user:jean-luc", "-password:Bob-1")
+            Assert.Equal("jean-luc", f.username.Text)
+            Assert.Equal("Bob-1", f.oldpass.Text)
+        End Using
     End Sub
 
 End Class
