@@ -268,6 +268,8 @@ Public Class Form1
         card.UseSerialNumberOnly = True
         cardSerials = card.CardSerialNumbers
         ListBox1.Items.AddRange(cardSerials)
+        card.disconnect()
+        card = Nothing
         Err.Clear()
         Button2.Enabled = True
         Err.Clear()
