@@ -37,7 +37,7 @@ Public Class ReaderMonitor
         Logge.logge("Starting MonitorReader")
         Err.Clear()
 
-        If Not CheckingForAdminCard = "true" And Not sessioncheck = "true" And SplashUnload = False And StopClientReaderMonitor = False And UnloadServiceClient = False Then
+        If Not CheckingForAdminCard = "true" And Not sessioncheck = "true" And SplashUnload = False And StopClientReaderMonitor = False And UnloadServiceClient = False And ActiveWTSSession IsNot Nothing Then
 
             Err.Clear()
             CredentialProvider = CreateObject("SelravioCredentials.Provider")
