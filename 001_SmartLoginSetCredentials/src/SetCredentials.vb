@@ -260,7 +260,7 @@ Public Class SetCredentials
 
         Dim i As Long = 0
         Dim i2 As Long = 0
-        Dim CertObj As Object = Nothing : Dim cert As New X509Certificate2
+        Dim CertObj As Object = Nothing : Dim cert As X509Certificate2 = Nothing
         Dim CertBuf() As Byte = Nothing
         ' Both settings are written to the provider before CertificateCount and cert(i) are read
         ' below.

@@ -94,11 +94,11 @@ Public Class ChangePass
             For intFlag = 0 To CommandLineArgs.Count - 1
                 Cmd = Cmd & CommandLineArgs(intFlag) & " "
             Next
-            Cmd = Trim(Cmd)
-            If InStr(" " & Cmd, " -") > 0 Then
-                CmdArr = Split(" " & Cmd, " -")
-            ElseIf InStr(" " & Cmd, " /") > 0 Then
-                CmdArr = Split(" " & Cmd, " /")
+            Cmd = " " & Trim(Cmd)
+            If InStr(Cmd, " -") > 0 Then
+                CmdArr = Split(Cmd, " -")
+            ElseIf InStr(Cmd, " /") > 0 Then
+                CmdArr = Split(Cmd, " /")
             End If
         End If
 
