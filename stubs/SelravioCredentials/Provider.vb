@@ -176,8 +176,10 @@ Public Class Provider
     Public ReadOnly Property SmartCardNumber(ByVal reader As Integer) As String
         Get
             Dim f As String = CardIn(reader)
-            If f Is Nothing OrElse Value(ReadCard(f), "Type") <> "i2c" Then Return ""
-            Return Value(ReadCard(f), "ID")
+            If f Is Nothing Then Return ""
+            Dim card = ReadCard(f)
+            If Value(card, "Type") <> "i2c" Then Return ""
+            Return Value(card, "ID")
         End Get
     End Property
 

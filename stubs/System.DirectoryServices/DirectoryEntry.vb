@@ -104,8 +104,9 @@ Public Class DirectoryEntry
                         _properties.Item(a.Name.LocalName).Values.Add(a.Value)
                     Next
                 ElseIf Not _isNew Then
-                    For Each p As XElement In DirectoryFile.Find(doc, _dn).Elements("property")
-                        _properties.Item(p.@name).Values.AddRange(DirectoryFile.Values(DirectoryFile.Find(doc, _dn), p.@name))
+                    Dim o As XElement = DirectoryFile.Find(doc, _dn)
+                    For Each p As XElement In o.Elements("property")
+                        _properties.Item(p.@name).Values.AddRange(DirectoryFile.Values(o, p.@name))
                     Next
                 End If
                 Changed.Clear()

@@ -1,5 +1,6 @@
-' Part of the directory stand-in (see Directory.vb): the access rules the code names. The rules of
-' an object's security are kept with that object in memory only.
+' Part of the directory stand-in (see Directory.vb): the access rules the code names. Each read of
+' an object's security answers a new, empty set of rules; rules added to it are not written to the
+' directory.
 Imports System.Security.AccessControl
 Imports System.Security.Principal
 
