@@ -53,7 +53,7 @@ Public Class ChangePass
         Dim i2cReaderIndex As Integer = -1
 
         Dim loopindex As Integer = 0
-        Dim Langauge As String = Trim(servicehelper.RegRead("HKLM\Software\Selravio\PDF\language", servicehelper.BitHives.Bit32))
+        Dim Language As String = Trim(ServiceHelper.RegRead("HKLM\Software\Selravio\PDF\language", ServiceHelper.BitHives.Bit32))
 
         PipeClient.Main("add:ChangePassUser:null")
         PipeClient.Main("add:ChangePassDomain:null")
@@ -61,11 +61,11 @@ Public Class ChangePass
 
         Logge.LogFileName = "ChangePass.log"
 
-        If Langauge <> "" Then
-            ServiceHelper.RegWrite("HKCU\Software\Selravio\PDF\language", Langauge, servicehelper.BitHives.Bit32, False)
+        If Language <> "" Then
+            ServiceHelper.RegWrite("HKCU\Software\Selravio\PDF\language", Language, ServiceHelper.BitHives.Bit32, False)
         End If
 
-        servicehelper.FixLanguage()
+        ServiceHelper.FixLanguage()
 
         Label1.Text = german.TranslateIt(Label1.Text)
         Label2.Text = german.TranslateIt(Label2.Text)
@@ -137,7 +137,7 @@ Public Class ChangePass
                             If (LCase(Trim(CmdType)) = "user" Or LCase(Trim(CmdType)) = "domain") And Trim(CmdValue) = "" Then
                                 For loopindex = 1 To 10
                                     If Trim(CmdValue) = "" Then
-                                        i2cReaderIndex = servicehelper.CardReaderWithI2c()
+                                        i2cReaderIndex = ServiceHelper.CardReaderWithI2c()
                                         If i2cReaderIndex > -1 Then
                                             useri2c = CreateObject("SelravioSync.SyncAPI")
                                             If useri2c.UserAndDomainFromI2c(cmdAccount, cmdDomain, i2cReaderIndex) = True Then
@@ -250,11 +250,11 @@ Public Class ChangePass
             Next
         End If
 
-        i2cReaderIndex = servicehelper.CardReaderWithI2c()
+        i2cReaderIndex = ServiceHelper.CardReaderWithI2c()
         If i2cReaderIndex < 0 Then
             For loopindex = 1 To 10
                 System.Threading.Thread.Sleep(444)
-                i2cReaderIndex = servicehelper.CardReaderWithI2c()
+                i2cReaderIndex = ServiceHelper.CardReaderWithI2c()
                 If i2cReaderIndex > -1 Then
                     Exit For
                 End If
@@ -358,8 +358,6 @@ Public Class ChangePass
     End Sub
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         On Error Resume Next
-
-        On Error Resume Next
         Dim ForceFailure As Boolean = False
         Dim strAntwort As String = ""
         Dim erfolg_loginchk As Boolean = False
@@ -416,7 +414,7 @@ Public Class ChangePass
 
 
                     If ForceFailure = False Then
-                        erfolg_loginchk = Trim(ServiceHelper.ValidateUser(oldpass.Text, username.Text, domain.Text))
+                        erfolg_loginchk = ServiceHelper.ValidateUser(oldpass.Text, username.Text, domain.Text)
                         If erfolg_loginchk = False Then
                             erfolg_loginchk = ServiceHelper.MustChangePassword(username.Text, domain.Text)
                         End If
