@@ -26,12 +26,6 @@ Public Class ADSIEditor
 
     Private _user As String = ""
     Private _pass As String = ""
-    Private _path As String = ""
-    Private _server As String = ""
-    Private _DataPath As String = ""
-    Private _SelravioPath As String = ""
-    Private _CertificatesPath As String = ""
-    Private _SchemaClassName As String = ""
 
     Public Property User() As String
         Get
@@ -56,10 +50,6 @@ Public Class ADSIEditor
     Public LastSaveUSN As ULong = 0
     Public LastLoadUSN As ULong = 0
 
-    ''Cache Objects:
-    Private CertificatesEntry As DirectoryEntry = Nothing
-    Private SelravioEntry As DirectoryEntry = Nothing
-    Private Root As DirectoryEntry = Nothing
     Private SofttokenJustCreated As Boolean = False
 
     Public Sub New(ByVal ADUsername As String, ByVal ADPassword As String)
@@ -85,7 +75,6 @@ Public Class ADSIEditor
         Dim MD5x As String = ""
         Dim SecurePass1 As String = ""
         Dim SecurePass2 As String = ""
-        Dim Password As String = ""
         Dim UserName As String = ""
 
         MD5 = Crypto.GenerateMD5Hash(EncPassWord, True)
@@ -133,7 +122,6 @@ Public Class ADSIEditor
 
     Public Sub SaveUserNameAndPassword(ByVal sUsername As String, ByVal sPassword As String, Optional ByVal EncPassWord As String = "") Implements iADSIEditor.SaveUserNameAndPassword
         On Error Resume Next
-        Dim MD5 As String = ""
         Dim SecurePass As String = ""
         Dim SecureUser As String = ""
         Dim sMD5 As String = ""
@@ -369,7 +357,6 @@ Public Class ADSIEditor
                          ) As String Implements iADSIEditor.IniFile
         Get
             On Error Resume Next
-            Dim retByteValue() As Byte
             Dim IniFileValue As String = ""
 
             If TokenID <> "" Then
@@ -383,8 +370,6 @@ Public Class ADSIEditor
         Set(ByVal Value As String)
             On Error Resume Next
             Dim retByteValue() As Byte = {}
-            Dim Filename As String = ""
-            Dim IniFileValue As INIDatei = Nothing
 
             If Value <> "" Then
                 Err.Clear()
@@ -506,12 +491,9 @@ Public Class ADSIEditor
     Public ReadOnly Property SoftToken_uSN_Changed(ByVal TokenID As String, Optional ByVal DCADsPath As String = "", Optional ByVal PartitionPath As String = "DC=SelravioPartition", Optional ByVal ADUsername As String = "", Optional ByVal ADPassword As String = "", Optional ByVal DoCreate As Boolean = False) As ULong Implements iADSIEditor.SoftToken_uSN_Changed
         Get
             On Error Resume Next
-            Dim retObj As Object = Nothing
-            Dim newName As String = ""
 
             Dim DN As String = ""
             Dim e As DirectoryEntry = Nothing
-            Dim ret As ULong = 0
 
             Dim ADPath As String = ""
 
@@ -614,12 +596,9 @@ FuncOut:    Err.Clear()
     Public ReadOnly Property SoftTokenChanged(ByVal TokenID As String, Optional ByVal DCADsPath As String = "", Optional ByVal PartitionPath As String = "DC=SelravioPartition", Optional ByVal ADUsername As String = "", Optional ByVal ADPassword As String = "", Optional ByVal DoCreate As Boolean = False) As Date Implements iADSIEditor.SoftTokenChanged
         Get
             On Error Resume Next
-            Dim retObj As Object = Nothing
-            Dim newName As String = ""
 
             Dim DN As String = ""
             Dim e As DirectoryEntry = Nothing
-            Dim ret As ULong = 0
 
             Dim ADPath As String = ""
 
@@ -720,11 +699,8 @@ FuncOut:    Err.Clear()
                          ) As Byte() Implements iADSIEditor.SoftToken
         Get
             On Error Resume Next
-            Dim retObj As Object = Nothing
-            Dim newName As String = ""
 
             Dim DN As String = ""
-            Dim e As DirectoryEntry = Nothing
             Dim f As DirectoryEntry = Nothing
             Dim ret As Byte() = {}
 
@@ -855,14 +831,11 @@ FuncOut:    Err.Clear()
             Dim valueChanged As Boolean = False
             Dim valueScan As Integer = 0
 
-            Dim retObj As Object = Nothing
-            Dim newName As String = ""
 
             Dim DN As String = ""
             Dim e As DirectoryEntry = Nothing
             Dim f As DirectoryEntry = Nothing
             Dim ret As Byte() = {}
-            Dim markRef As Boolean = False
             Dim ADPath As String = ""
 
             Dim uSNChanged_HighPart As Long = 0
@@ -1071,8 +1044,6 @@ FuncOut:    Err.Clear()
 
     Public Function ChangePermsEveryone(ByRef ADObject As DirectoryEntry) As Boolean Implements iADSIEditor.ChangePermsEveryone
         On Error Resume Next
-        Dim Error_Num As Long = 0
-        Dim Error_Src As String = ""
         Dim Error_Dsc As String = ""
 
         Dim DN As String = ""
@@ -1081,11 +1052,9 @@ FuncOut:    Err.Clear()
         Dim identityREF As New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing)
         Dim mAccount As NTAccount = TryCast(identityREF.Translate(GetType(NTAccount)), NTAccount)
 
-        Dim sEveryone As String = mAccount.ToString()
         Dim newRule As New ActiveDirectoryAccessRule(mAccount, ActiveDirectoryRights.GenericAll, Security.AccessControl.AccessControlType.Allow, ActiveDirectorySecurityInheritance.All)
         Dim dRule As New ActiveDirectoryAccessRule(mAccount, ActiveDirectoryRights.GenericAll, Security.AccessControl.AccessControlType.Deny, ActiveDirectorySecurityInheritance.All)
 
-        Dim samReturn As Boolean = False
         Dim returnValue As Boolean = False
 
 
@@ -1643,10 +1612,8 @@ final:
             On Error Resume Next
             Dim aSchemaAttr As SelravioSchemaAttributes
             Dim Root2 As DirectoryEntry = Nothing
-            Dim RootSchema As DirectoryEntry = Nothing
             Dim schemaRequest As String = ""
             Dim RootSchema2 As DirectoryEntry = Nothing
-            Dim rSR As String = ""
             Dim schematree As DirectoryEntry = Nothing
             Dim schemaLocation As String = ""
             Dim schemaClassName As String = ""
@@ -1805,7 +1772,6 @@ final:
         Get
             On Error Resume Next
             Dim schemaAttr As String = ""
-            Dim schemaClassExists As Boolean = False
             Dim schemaClass As DirectoryEntry = Nothing
             Dim schemaClassCount As Integer = 0
             Dim schemaClassName As String = ""
