@@ -449,7 +449,7 @@ Public Class ADSIEditor
 
                 If Right(LCase(Value), 4) = ".ini" Then
                     rINI = New INIDatei(Value, False, False, Nothing)
-                    rINI.WertSchreiben("Generic", "uSNChanged", CStr(Convert.ToUInt64(LastSaveUSN)))
+                    rINI.WertSchreiben("Generic", "uSNChanged", CStr(LastSaveUSN))
                     rINI = Nothing
                 End If
 
@@ -464,7 +464,7 @@ Public Class ADSIEditor
 
                     If Right(LCase(Value), 4) = ".ini" Then
                         rINI = New INIDatei(Value, False, False, Nothing)
-                        rINI.WertSchreiben("Generic", "uSNChanged", CStr(Convert.ToUInt64(LastSaveUSN)))
+                        rINI.WertSchreiben("Generic", "uSNChanged", CStr(LastSaveUSN))
                         rINI = Nothing
                     End If
 
@@ -483,8 +483,7 @@ Public Class ADSIEditor
 
     Public ReadOnly Property SoftToken_uSNChanged(ByVal TokenID As String, Optional ByVal DCADsPath As String = "", Optional ByVal PartitionPath As String = "DC=SelravioPartition", Optional ByVal ADUsername As String = "", Optional ByVal ADPassword As String = "", Optional ByVal DoCreate As Boolean = False) As String Implements iADSIEditor.SoftToken_uSNChanged
         Get
-            Dim ret As ULong = SoftToken_uSN_Changed(TokenID, DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate)
-            SoftToken_uSNChanged = ret
+            SoftToken_uSNChanged = SoftToken_uSN_Changed(TokenID, DCADsPath, PartitionPath, ADUsername, ADPassword, DoCreate)
         End Get
     End Property
 

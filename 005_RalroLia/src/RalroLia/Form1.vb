@@ -243,12 +243,12 @@ Public Class Form1
 
         OpenFileDialog1.Filter = "INI Files|*.ini"
         OpenFileDialog1.ShowDialog()
-        If Trim$(OpenFileDialog1.FileName.ToString()) <> "" Then
+        If Trim$(OpenFileDialog1.FileName) <> "" Then
             ' The path is written back only when it differs case-insensitively from the current
             ' text. Reselecting the same file therefore does not raise inifile_TextChanged and
             ' reset hashbox.
-            If LCase(Trim$(OpenFileDialog1.FileName.ToString())) <> LCase(Trim$(inifile.Text)) Then
-                inifile.Text = OpenFileDialog1.FileName.ToString()
+            If LCase(Trim$(OpenFileDialog1.FileName)) <> LCase(Trim$(inifile.Text)) Then
+                inifile.Text = OpenFileDialog1.FileName
             End If
         End If
 
