@@ -1612,7 +1612,7 @@ final:
             Dim aSchemaAttr As SelravioSchemaAttributes
             Dim Root2 As DirectoryEntry = Nothing
             Dim schemaRequest As String = ""
-            Dim RootSchema2 As DirectoryEntry = Nothing
+            Dim schemaAttribute As DirectoryEntry = Nothing
             Dim schematree As DirectoryEntry = Nothing
             Dim schemaLocation As String = ""
             Dim schemaClassName As String = ""
@@ -1656,14 +1656,14 @@ final:
                 Case SelravioSchemaClass.CredentialSoftToken
                     schemaClassName = TokenClass
                     aSchemaAttr = SelravioSchemaAttributes.CredentialBlog
-                    RootSchema2 = AD_Attribute(aSchemaAttr, PartitionPath, ADUsername, ADPassword, DoCreate)
+                    schemaAttribute = AD_Attribute(aSchemaAttr, PartitionPath, ADUsername, ADPassword, DoCreate)
                     schemaClassID = Selravio_OID & ".1.4"
             End Select
 
             If Trim(schemaClassName) <> "" And Trim(schemaClassID) <> "" Then
                 Err.Clear()
-                newName = RootSchema2.Name
-                If RootSchema2 Is Nothing Or Err.Number <> 0 Or newName = "" Then
+                newName = schemaAttribute.Name
+                If schemaAttribute Is Nothing Or Err.Number <> 0 Or newName = "" Then
                 Else
                     'primary session. after no errors so much
                     schematree = Nothing
@@ -1770,11 +1770,11 @@ final:
             ) As DirectoryEntry Implements iADSIEditor.AD_Attribute
         Get
             On Error Resume Next
-            Dim schemaAttr As String = ""
-            Dim schemaClass As DirectoryEntry = Nothing
-            Dim schemaClassCount As Integer = 0
-            Dim schemaClassName As String = ""
-            Dim schemaClassID As String = ""
+            Dim ldapDisplayName As String = ""
+            Dim schemaAttribute As DirectoryEntry = Nothing
+            Dim oMSyntax As Integer = 0
+            Dim attributeName As String = ""
+            Dim attributeID As String = ""
             Dim schematree As DirectoryEntry = Nothing
             Dim schemaLocation As String = ""
             Dim Root As DirectoryEntry = Nothing
@@ -1815,13 +1815,13 @@ final:
 
             Select Case Attri
                 Case SelravioSchemaAttributes.CredentialBlog
-                    schemaClassName = TokenValue
-                    schemaAttr = TokenValue
-                    schemaClassID = Selravio_OID & ".2.2"
-                    schemaClassCount = 4
+                    attributeName = TokenValue
+                    ldapDisplayName = TokenValue
+                    attributeID = Selravio_OID & ".2.2"
+                    oMSyntax = 4
             End Select
 
-            If _user <> "" And _pass <> "" And _ADServer <> "" And schemaClassName <> "" And schemaClassID <> "" Then
+            If _user <> "" And _pass <> "" And _ADServer <> "" And attributeName <> "" And attributeID <> "" Then
                 'first find session:
                 schematree = Nothing
                 Err.Clear()
@@ -1842,8 +1842,8 @@ final:
                         Else
                             'second open session successfull! so
                             'create a new entry class for schema extension
-                            schemaClass = Nothing
-                            schemaRequest = "CN=" & schemaClassName
+                            schemaAttribute = Nothing
+                            schemaRequest = "CN=" & attributeName
                             schemaAbort = False
 
 
@@ -1867,34 +1867,34 @@ final:
                             If schemaAbort = False And DoCreate = True Then
                                 Err.Clear()
 
-                                schemaClass = Root.Children.Add(schemaRequest, "attributeSchema")
+                                schemaAttribute = Root.Children.Add(schemaRequest, "attributeSchema")
 
-                                If schemaClass Is Nothing Or Err.Number <> 0 Then
+                                If schemaAttribute Is Nothing Or Err.Number <> 0 Then
                                     'unexpected error to class add: returnvalue! (schemaabort)
                                     Return returnValue
                                 Else
                                     ' second add session:
-                                    schemaClass.Properties("instanceType").Add(DS_INSTANCETYPE_NC_IS_WRITEABLE)
-                                    schemaClass.Properties("attributeID").Add(schemaClassID)
-                                    schemaClass.Properties("attributeSyntax").Add("2.5.5.10") 'was "2.5.5.12" : unicode string
-                                    schemaClass.Properties("isSingleValued").Add(True)
-                                    schemaClass.Properties("showInAdvancedViewOnly").Add(True)
-                                    schemaClass.Properties("adminDisplayName").Add(schemaClassName)
-                                    schemaClass.Properties("adminDescription").Add(schemaClassName)
-                                    schemaClass.Properties("oMSyntax").Add(schemaClassCount)
-                                    schemaClass.Properties("searchFlags").Add(0)
-                                    schemaClass.Properties("lDAPDisplayName").Add(schemaAttr)
-                                    schemaClass.Properties("name").Add(schemaClassName)
-                                    schemaClass.Properties("systemOnly").Add(False)
-                                    schemaClass.Properties("systemFlags").Add(16)
-                                    schemaClass.Properties("objectCategory").Add("CN=Attribute-Schema," & schemaLocation)
+                                    schemaAttribute.Properties("instanceType").Add(DS_INSTANCETYPE_NC_IS_WRITEABLE)
+                                    schemaAttribute.Properties("attributeID").Add(attributeID)
+                                    schemaAttribute.Properties("attributeSyntax").Add("2.5.5.10") 'was "2.5.5.12" : unicode string
+                                    schemaAttribute.Properties("isSingleValued").Add(True)
+                                    schemaAttribute.Properties("showInAdvancedViewOnly").Add(True)
+                                    schemaAttribute.Properties("adminDisplayName").Add(attributeName)
+                                    schemaAttribute.Properties("adminDescription").Add(attributeName)
+                                    schemaAttribute.Properties("oMSyntax").Add(oMSyntax)
+                                    schemaAttribute.Properties("searchFlags").Add(0)
+                                    schemaAttribute.Properties("lDAPDisplayName").Add(ldapDisplayName)
+                                    schemaAttribute.Properties("name").Add(attributeName)
+                                    schemaAttribute.Properties("systemOnly").Add(False)
+                                    schemaAttribute.Properties("systemFlags").Add(16)
+                                    schemaAttribute.Properties("objectCategory").Add("CN=Attribute-Schema," & schemaLocation)
 
                                     Err.Clear()
 
-                                    schemaClass.CommitChanges()
+                                    schemaAttribute.CommitChanges()
 
                                     If Err.Number = 0 Then
-                                        returnValue = schemaClass
+                                        returnValue = schemaAttribute
                                         schematree.Properties("schemaUpdateNow").Value = 1
                                         schematree.CommitChanges()
                                     End If
