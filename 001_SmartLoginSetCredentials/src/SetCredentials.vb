@@ -286,7 +286,7 @@ Public Class SetCredentials
                 ' The exported bytes come back from CP.Base2HEX as hex text and are decoded below
                 ' into a byte array for the .NET import.
                 Certificates(i).Certificate = CP.Base2HEX(CertObj.Export(0))
-                If Certificates(i).Certificate Is Nothing Then : Else
+                If Certificates(i).Certificate IsNot Nothing Then
                     Err.Clear()
                     If Trim(Certificates(i).Certificate) <> "" Then
                         If Err.Number = 0 Then
@@ -378,9 +378,8 @@ Public Class SetCredentials
 
                                 If Not Cert.hash = "" Then item = item & Cert.hash & ","
                                 item = Trim(item)
-                                ' The double negative is true only when the line ends in a comma,
-                                ' so exactly one trailing comma is removed.
-                                If Not Microsoft.VisualBasic.Right(item, 1) <> "," Then item = Microsoft.VisualBasic.Left(item, Len(item) - 1)
+                                ' Exactly one trailing comma is removed.
+                                If Microsoft.VisualBasic.Right(item, 1) = "," Then item = Microsoft.VisualBasic.Left(item, Len(item) - 1)
                                 certlist.Items.Add(item)
                             End If
                         End If
@@ -675,8 +674,7 @@ Public Class SetCredentials
 
         ' The address passes through Translate first, and Process.Start hands it to the shell's
         ' default handler.
-        Dim Stop1 As String = Translate("http://www.product-site.example")
-        Process.Start(Stop1)
+        Process.Start(Translate("http://www.product-site.example"))
         Err.Clear()
     End Sub
 
