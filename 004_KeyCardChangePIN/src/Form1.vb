@@ -88,7 +88,6 @@ Public Class Form1
         Dim card As Object = Nothing
         Dim name As String = ""
         Dim result As String
-        Dim newusername As String = ""
         Dim newpin As String = ""
         result = ""
         ' All inputs, including the whole group box with Serials, stay disabled while the provider
