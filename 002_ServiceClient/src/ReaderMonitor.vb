@@ -27,8 +27,8 @@ Public Class ReaderMonitor
         Dim AuthenticateKey As String = ""
         Dim si As Boolean
         Dim strTmpuser As String = ""
-        Dim SkipMonitorPKI As Boolean = False
         Dim SkipMonitori2c As Boolean = False
+        Dim SkipMonitorPKI As Boolean = False
         Dim sessioncheck As String = ""
         sessioncheck = LCase(PipeClient.Main("get:Wait4PKI_" & SessionNo))
 
@@ -57,54 +57,54 @@ Public Class ReaderMonitor
 
                         If Username_Domain <> "" Then
                             If LCase(PipeClient.Main("get:MonitorI2C_" & Username_Domain)) = "true" Then
-                                SkipMonitori2c = True
-                                SkipMonitorPKI = False
-                            ElseIf LCase(PipeClient.Main("get:MonitorPKI_" & Username_Domain)) = "true" Then
-                                SkipMonitori2c = False
                                 SkipMonitorPKI = True
+                                SkipMonitori2c = False
+                            ElseIf LCase(PipeClient.Main("get:MonitorPKI_" & Username_Domain)) = "true" Then
+                                SkipMonitorPKI = False
+                                SkipMonitori2c = True
                             End If
 
                         End If
 
-                        If SkipMonitorPKI = True And SkipMonitori2c = True Then
-                            SkipMonitori2c = False
+                        If SkipMonitori2c = True And SkipMonitorPKI = True Then
                             SkipMonitorPKI = False
+                            SkipMonitori2c = False
                         End If
 
-                        Logge.logge("SkipI2c: " & SkipMonitorPKI)
-                        Logge.logge("SkipPKI: " & SkipMonitori2c)
+                        Logge.logge("SkipI2c: " & SkipMonitori2c)
+                        Logge.logge("SkipPKI: " & SkipMonitorPKI)
 
-                        If SkipMonitorPKI = False Then
+                        If SkipMonitori2c = False Then
                             If i2cid = "" Then i2cid = PipeClient.Main("get:" & Username_Domain & "_i2c")
                             If i2cid = "" Then i2cid = INIHandler.ReadValue("I2CS", Username_Domain, "", SelravioPath & "UserPass.ini", 1024)
                             If i2cid = "" Then i2cid = get_Stack_i2c_ID("")
-                            If i2cid <> "" And SkipMonitori2c = False Then
+                            If i2cid <> "" And SkipMonitorPKI = False Then
                                 PipeClient.Main("add:MonitorPKI_" & Username_Domain & ":false")
                                 PipeClient.Main("add:MonitorI2C_" & Username_Domain & ":true")
-                                SkipMonitori2c = True
+                                SkipMonitorPKI = True
                             End If
                         End If
-                        If SkipMonitori2c = False Then
+                        If SkipMonitorPKI = False Then
                             If pkiid = "" Then pkiid = PipeClient.Main("get:" & Username_Domain & "_LogonPKICard")
                             If pkiid = "" Then pkiid = PipeClient.Main("get:" & Username_Domain & "_UCNs")
                             If pkiid = "" Then pkiid = INIHandler.ReadValue("UCNS", Username_Domain, "", SelravioPath & "UserPass.ini", 1024)
-                            If pkiid <> "" And SkipMonitorPKI = False Then
+                            If pkiid <> "" And SkipMonitori2c = False Then
                                 PipeClient.Main("add:MonitorPKI_" & Username_Domain & ":true")
                                 PipeClient.Main("add:MonitorI2C_" & Username_Domain & ":false")
-                                SkipMonitorPKI = True
+                                SkipMonitori2c = True
                             End If
                         End If
 
                         '!!! Do not read i2c cards during admin auth. We expect a pki card and this could trigger unwanted reader sound
                         If CheckingForAdminCard <> "true" Then
-                            If SkipMonitorPKI = False Then
+                            If SkipMonitori2c = False Then
                                 Logge.logge("Trying to find i2c CardID")
                                 iCardID = CredentialProvider.SmartCardNumber(ReaderNumber)
                                 CredentialProvider = Nothing
                                 If iCardID <> "" Then Logge.logge("Found i2c Card: " & iCardID)
                             End If
                         End If
-                        If SkipMonitori2c = False Then
+                        If SkipMonitorPKI = False Then
                             If iCardID = "" And Not CheckingForAdminCard = "true" Then
 
                                 Logge.LogFileName = "ServiceClient.log"
@@ -116,7 +116,7 @@ Public Class ReaderMonitor
                                     strTmpuser = SelravioCOMWrapper.get_UserOfDefaultCertificate("", ReaderNumber)
                                     Logge.LogFileName = "ServiceClient.log"
                                     Logge.logge("found PKI CardID: " & iCardID & " for User: " & strTmpuser)
-                                    If Trim(Username_Domain) <> "" And Trim(Username_Domain) <> "" Then
+                                    If Trim(Username_Domain) <> "" Then
                                         If Trim(LCase(Username_Domain)) = Trim(LCase(strTmpuser)) Then
                                             PkiCardId = iCardID
                                             Card_user_isGood = True
