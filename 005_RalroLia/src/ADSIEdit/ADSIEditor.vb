@@ -560,7 +560,6 @@ Public Class ADSIEditor
                     If e Is Nothing Or Err.Number <> 0 Or DN = "" Then
                         GoTo FuncOut
                     Else
-                        'primary return session:
                         Err.Clear()
 
                         uSNChanged_HighPart = e.InvokeGet("uSNChanged").HighPart
@@ -573,7 +572,6 @@ Public Class ADSIEditor
                         End If
                     End If
                 Else
-                    'primary return session:
                     Err.Clear()
 
                     uSNChanged_HighPart = e.InvokeGet("uSNChanged").HighPart
@@ -781,7 +779,6 @@ FuncOut:    Err.Clear()
                         End If
 
                     Else
-                        'primary return session:
                         Err.Clear()
 
                         ret = f.InvokeGet(TokenValue)
@@ -800,7 +797,6 @@ FuncOut:    Err.Clear()
 
                     End If
                 Else
-                    'primary return session:
                     Err.Clear()
 
                     ret = f.InvokeGet(TokenValue)
@@ -972,7 +968,6 @@ FuncOut:    Err.Clear()
                     End If
                 Else
 
-                    'primary catch session
                     Err.Clear()
 
                     ret = f.InvokeGet(TokenValue)
@@ -1426,13 +1421,12 @@ final:
                     End If
 
                     Err.Clear()
-                Else 'session 2-1:
+                Else
 
-                    If Err.Number = 0 Then 'error 0 to session 2-2
+                    If Err.Number = 0 Then
                         retschema = Root
                         _PartitionExists = True
-                    Else 'error 0 not
-                        'do session 2-3:
+                    Else
 
                         If DoCreate = True Then
 
@@ -1665,7 +1659,6 @@ final:
                 newName = schemaAttribute.Name
                 If schemaAttribute Is Nothing Or Err.Number <> 0 Or newName = "" Then
                 Else
-                    'primary session. after no errors so much
                     schematree = Nothing
                     Err.Clear()
                     schematree = New DirectoryEntry("LDAP://" & _ADServer & "/RootDSE", _user, _pass)
@@ -1685,7 +1678,6 @@ final:
                             Else
                                 'secondary session returned with no errors, so
                                 'create a new third directory entry here.
-                                'third find:
                                 schemaRequest = "CN=" & schemaClassName
 
                                 Err.Clear()
@@ -1701,7 +1693,6 @@ final:
                                 If schemaRet Is Nothing Or Err.Number <> 0 Or newName = "" Then
                                     'do nothing ?!
                                 Else
-                                    'third primary session
                                     If schemaWriteable = True Then
                                         Root2.Children.Remove(schemaRet)
                                         Root2.CommitChanges()
@@ -1717,7 +1708,6 @@ final:
                                 Err.Clear()
 
                                 If schemaClassExists = False And DoCreate = True Then
-                                    'second add session
                                     schemaClass = Root2.Children.Add(schemaRequest, "classSchema")
 
                                     schemaClass.Properties("instanceType").Add(DS_INSTANCETYPE_NC_IS_WRITEABLE)
@@ -1822,7 +1812,6 @@ final:
             End Select
 
             If _user <> "" And _pass <> "" And _ADServer <> "" And attributeName <> "" And attributeID <> "" Then
-                'first find session:
                 schematree = Nothing
                 Err.Clear()
                 schematree = New DirectoryEntry("LDAP://" & _ADServer & "/RootDSE", _user, _pass)
@@ -1832,7 +1821,6 @@ final:
                 Else
                     schemaLocation = schematree.Properties("schemaNamingContext").Value.ToString()
                     If Trim(schemaLocation) <> "" Then
-                        'second open session:
                         Root = Nothing
                         Err.Clear()
                         Root = New DirectoryEntry("LDAP://" & _ADServer & "/" & schemaLocation, _user, _pass)
@@ -1873,7 +1861,6 @@ final:
                                     'unexpected error to class add: returnvalue! (schemaabort)
                                     Return returnValue
                                 Else
-                                    ' second add session:
                                     schemaAttribute.Properties("instanceType").Add(DS_INSTANCETYPE_NC_IS_WRITEABLE)
                                     schemaAttribute.Properties("attributeID").Add(attributeID)
                                     schemaAttribute.Properties("attributeSyntax").Add("2.5.5.10") 'was "2.5.5.12" : unicode string
